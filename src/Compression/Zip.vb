@@ -688,6 +688,30 @@ Namespace Compression
 
 #End Region
 
+#Region " Entries "
+
+        Public Shared Function GetEntries(ByVal archiveName As String) As Entry()
+
+            ' Get handle to archive
+            Dim archive As ZipFile
+            Try
+                archive = New ZipFile(archiveName)
+            Catch
+                Return Nothing
+            End Try
+
+            ' Wrap the entries in index order, so Entry.Index is the index ExtractEntryByIndex takes
+            Dim entries(archive.Size - 1) As Entry
+            Dim i As Integer
+            For i = 0 To entries.GetUpperBound(0)
+                entries(i) = New Entry(archive.EntryByIndex(i))
+            Next
+            archive.Close()
+            Return entries
+        End Function
+
+#End Region
+
 #Region " Verification "
 
         ''' <summary>
