@@ -348,22 +348,25 @@ Namespace Compression
             As String
             If fileNames.Length = 0 Then Return String.Empty
 
-            ' Start with the immediate parent directory as the common root
-            Dim commonRoot As String = IO.Path.GetDirectoryName(fileNames(0))
+            ' Start from the first file, so the first pass tests its immediate parent directory
+            ' as the common root
+            Dim commonRoot As String = fileNames(0)
             Dim isDescendant As Boolean = False
-            ' The first pass climbs one level before testing. For "C:\a\b\x.txt" and
-            ' "C:\a\b\y.txt" the start is "C:\a\b" and the result is "C:\a". A lone file gives its
-            ' grandparent. A first file directly under a drive root gives String.Empty.
+            ' Each pass climbs one level, then tests. For "C:\a\b\x.txt" and "C:\a\b\y.txt" the
+            ' result is "C:\a\b". A lone file gives its parent. Files with no common root give
+            ' String.Empty.
             Do Until _
                     IO.Path.GetPathRoot(commonRoot) = commonRoot OrElse isDescendant
                 commonRoot = IO.Path.GetDirectoryName(commonRoot)
                 isDescendant = True
+                ' The root must match up to a separator, so "C:\a\log" is no root of "C:\a\logs\x.txt".
+                Dim prefix As String = commonRoot.TrimEnd(IO.Path.DirectorySeparatorChar) & _
+                    IO.Path.DirectorySeparatorChar
 
                 ' Scan file list to see if the current root is common
                 ' Repeat until root is common to all files
                 For i As Integer = 1 To fileNames.Length - 1
-                    ' This is a plain string prefix test on the full file names.
-                    If Not fileNames(i).StartsWith(commonRoot) Then
+                    If Not fileNames(i).StartsWith(prefix) Then
                         isDescendant = False
                         Exit For
                     End If
