@@ -70,12 +70,12 @@ Public Class SolriTroHelper
             Dim strArchivePath As String = System.IO.Path.Combine(strDestPath, strArchiveName)
             ' The archive is written into the searched folder, so a pattern such as "*.*" also
             ' picks up zips already there.
-            SolriTro.Compression.Zip.CompressFiles(strFiles, strArchivePath, SolriTro.Compression.Zip.CompressionLevel.Medium, SolriTro.Compression.Zip.PathType.None, True, False)
+            Dim bCompressed As Boolean = SolriTro.Compression.Zip.CompressFiles(strFiles, strArchivePath, SolriTro.Compression.Zip.CompressionLevel.Medium, SolriTro.Compression.Zip.PathType.None, True, False)
 
             ' ***** See if we want to automatically delete the original files.
-            If bDeleteOriginalFiles Then
-                ' Deletion runs only once CompressFiles returns without throwing, and is skipped
-                ' when nothing matched.
+            If bDeleteOriginalFiles AndAlso bCompressed Then
+                ' Deletion runs only once CompressFiles returns True, having written the archive,
+                ' and is skipped when nothing matched.
                 Dim i As Integer
                 i = 0
                 For i = 0 To strFiles.GetUpperBound(0)
