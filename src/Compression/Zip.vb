@@ -359,7 +359,8 @@ Namespace Compression
                     IO.Path.GetPathRoot(commonRoot) = commonRoot OrElse isDescendant
                 commonRoot = IO.Path.GetDirectoryName(commonRoot)
                 isDescendant = True
-                ' The root must match up to a separator, so "C:\a\log" is no root of "C:\a\logs\x.txt".
+                ' The root must match up to a separator, so "C:\a\log" is no root of
+                ' "C:\a\logs\x.txt".
                 Dim prefix As String = commonRoot.TrimEnd(IO.Path.DirectorySeparatorChar) & _
                     IO.Path.DirectorySeparatorChar
 
