@@ -78,6 +78,7 @@ Public Class ZipTests
         Assert.Equal("b", IO.File.ReadAllText(Folder & "/b.txt"))
         Assert.True(Zip.ExtractEntriesByName(archive, Folder & "/out", New String() {"a.txt", "c.txt"}))
         Assert.Equal(New String() {Folder & "/out/a.txt", Folder & "/out/c.txt"}, IO.Directory.GetFiles(Folder & "/out").OrderBy(Function(f) f).ToArray())
+        Assert.False(Zip.ExtractEntryByName(archive, "missing.txt"))
     End Sub
 
     <Fact>

@@ -472,8 +472,13 @@ Namespace Compression
             Dim entryIndices(entryNames.GetUpperBound(0)) As Integer
             Dim i As Integer
             For i = 0 To entryNames.GetUpperBound(0)
-                ' FindEntry ignores case and gives -1 for a name not in the archive.
+                ' FindEntry ignores case and gives -1 for a name not in the archive, which fails
+                ' the extraction.
                 entryIndices(i) = archive.FindEntry(entryNames(i), True)
+                If entryIndices(i) = -1 Then
+                    archive.Close()
+                    Return False
+                End If
             Next
 
             ' Extract the entries
