@@ -59,6 +59,9 @@ Public Class SolriTroHelper
             ' ***** Go through each file found that matched the pattern
             ' ***** specified and add it to the array.
             For Each fileInfo In dirInfo.GetFiles(strSearchPattern)
+                ' The archive itself is written into this folder, so an earlier one of the same
+                ' name is no input.
+                If fileInfo.FullName.Equals(Path.GetFullPath(Path.Combine(strDestPath, strArchiveName)), StringComparison.OrdinalIgnoreCase) Then Continue For
                 ' ***** Reset the size of the array and then add in the
                 ' ***** next file on the list.
                 ReDim Preserve strFiles(strFiles.GetUpperBound(0) + 1)
@@ -69,7 +72,7 @@ Public Class SolriTroHelper
             ' ***** Compress the files.
             Dim strArchivePath As String = System.IO.Path.Combine(strDestPath, strArchiveName)
             ' The archive is written into the searched folder, so a pattern such as "*.*" also
-            ' picks up zips already there.
+            ' picks up other zips already there.
             Dim bCompressed As Boolean = SolriTro.Compression.Zip.CompressFiles(strFiles, strArchivePath, SolriTro.Compression.Zip.CompressionLevel.Medium, SolriTro.Compression.Zip.PathType.None, True, False)
 
             ' ***** See if we want to automatically delete the original files.

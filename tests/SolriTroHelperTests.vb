@@ -37,14 +37,24 @@ Public Class SolriTroHelperTests
     End Sub
 
     <Fact>
-    Public Sub Compress_KeepsTheFilesWhenNoArchiveWasWritten()
+    Public Sub Compress_SecondRunTheSameDay_ArchivesTheNewFiles()
         MakeFile("a.txt", "a")
-        MakeFile("b", "b")
         NewHelper().Compress()
         MakeFile("e.txt", "e")
-        ' The day's zip now matches "*.*" too, and CompressFiles cannot read it while writing it
+        ' The day's zip now matches "*.*" too
         NewHelper().Compress()
-        Assert.True(IO.File.Exists(Folder & "/e.txt"))
+        Assert.Contains("e.txt", EntryNames(IO.Path.Combine(Folder, Today.ToString("MMddyyyy") & ".zip")))
+        Assert.False(IO.File.Exists(Folder & "/e.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub Compress_KeepsTheFilesWhenNoArchiveWasWritten()
+        MakeFile("a.txt", "a")
+        ' CompressFiles cannot read a file held open without sharing
+        Using IO.File.Open(MakeFile("b", "b"), IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
+            NewHelper().Compress()
+        End Using
+        Assert.True(IO.File.Exists(Folder & "/a.txt"))
     End Sub
 
 End Class
