@@ -96,11 +96,19 @@ Public Class ZipTests
     End Sub
 
     <Fact>
-    Public Sub Extract_OverAnExistingFileWithoutOverwrite_Throws()
+    Public Sub Extract_OverExistingFiles_ThrowsOrKeepsThemWhenExtractionFails()
         Dim source As String = MakeFile("a.txt", "new")
         Assert.True(Zip.CompressFile(source, Folder & "/a.zip", Zip.CompressionLevel.Medium, False, False, False))
         IO.File.WriteAllText(source, "old")
         Assert.Throws(Of IO.IOException)(Function() Zip.ExtractAllEntries(Folder & "/a.zip"))
+        Assert.Equal("old", IO.File.ReadAllText(source))
+
+        ' With overwrite, a later entry that cannot be placed gives the earlier file back
+        MakeFile("in/a.txt", "new")
+        MakeFile("in/x/y.txt", "y")
+        Assert.True(Zip.CompressFolder(Folder & "/in", Folder & "/two.zip", True, False, Zip.CompressionLevel.Medium, Zip.PathType.Relative, False, False))
+        MakeFile("x", "a file where the folder x goes")
+        Assert.False(Zip.ExtractAllEntries(Folder & "/two.zip", Folder, Zip.PathType.Relative, True, False))
         Assert.Equal("old", IO.File.ReadAllText(source))
     End Sub
 

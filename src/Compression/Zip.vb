@@ -599,10 +599,11 @@ Namespace Compression
                     Do Until i = indices.Length
                         tempFileName = temporaryFiles.Keys(i)
                         ' File.Move fails when the destination exists, so an existing target is
-                        ' deleted first. Targets reaching this point passed the overwrite check or
-                        ' were allowed to be overwritten.
+                        ' first moved aside beside its temp file, to be put back on failure.
+                        ' Targets reaching this point passed the overwrite check or were allowed
+                        ' to be overwritten.
                         If IO.File.Exists(temporaryFiles(tempFileName)) Then _
-                            IO.File.Delete(temporaryFiles(tempFileName))
+                            IO.File.Move(temporaryFiles(tempFileName), tempFileName & ".old")
                         If Not IO.Directory.Exists( _
                                 IO.Path.GetDirectoryName(temporaryFiles(tempFileName))) Then
                             IO.Directory.CreateDirectory( _
@@ -621,6 +622,10 @@ Namespace Compression
 
             ' Make sure all files were extracted
             If i = indices.Length Then
+                ' Drop the targets' earlier files that were moved aside
+                For Each tempFileName In temporaryFiles.Keys
+                    If IO.File.Exists(tempFileName & ".old") Then IO.File.Delete(tempFileName & ".old")
+                Next
                 Return True
             Else
 
@@ -630,8 +635,10 @@ Namespace Compression
                         IO.Directory.Delete(folderName, True)
                 Next
 
-                ' Remove extracted temporary files that were not overwritten
-                For Each tempFileName In temporaryFiles.Keys
+                ' Remove extracted temporary files that were not overwritten, last first, and put
+                ' back each target's earlier file, so a target written twice gets its first one
+                For k As Integer = temporaryFiles.Count - 1 To 0 Step -1
+                    tempFileName = temporaryFiles.Keys(k)
                     If IO.File.Exists(tempFileName) Then
                         Try
                             IO.File.Delete(tempFileName)
@@ -641,6 +648,13 @@ Namespace Compression
                     ElseIf IO.File.Exists(temporaryFiles(tempFileName)) Then
                         Try
                             IO.File.Delete(temporaryFiles(tempFileName))
+                        Catch
+
+                        End Try
+                    End If
+                    If IO.File.Exists(tempFileName & ".old") Then
+                        Try
+                            IO.File.Move(tempFileName & ".old", temporaryFiles(tempFileName))
                         Catch
 
                         End Try
