@@ -93,6 +93,19 @@ Public Class ZipTests
         Assert.Equal("b", IO.File.ReadAllText(Folder & "/out/sub/b.txt"))
         Assert.True(Zip.ExtractAllEntries(archive))
         Assert.Equal("b", IO.File.ReadAllText(Folder & "/sub/b.txt"))
+
+        ' Folder entries, as many tools write them
+        Using output As New ZipOutputStream(IO.File.Create(Folder & "/dirs.zip"))
+            output.PutNextEntry(New ZipEntry("dir/"))
+            output.PutNextEntry(New ZipEntry("dir/f.txt"))
+            output.Write(New Byte() {65}, 0, 1)
+            output.PutNextEntry(New ZipEntry("empty/"))
+        End Using
+        Assert.True(Zip.ExtractAllEntries(Folder & "/dirs.zip", Folder & "/dirs"))
+        Assert.Equal("A", IO.File.ReadAllText(Folder & "/dirs/dir/f.txt"))
+        Assert.True(IO.Directory.Exists(Folder & "/dirs/empty"))
+        Assert.True(Zip.ExtractAllEntries(Folder & "/dirs.zip", Folder & "/flat", Zip.PathType.None, False, False))
+        Assert.Equal(New String() {Folder & "/flat/f.txt"}, IO.Directory.GetFileSystemEntries(Folder & "/flat"))
     End Sub
 
     <Fact>

@@ -613,7 +613,13 @@ Namespace Compression
                             createdFolders.Add(IO.Path.GetDirectoryName( _
                                 temporaryFiles(tempFileName)))
                         End If
-                        IO.File.Move(tempFileName, temporaryFiles(tempFileName))
+                        ' A folder entry's target ends with a separator. Its folder is made above,
+                        ' and its empty temp file is dropped.
+                        If temporaryFiles(tempFileName).EndsWith(IO.Path.DirectorySeparatorChar) Then
+                            IO.File.Delete(tempFileName)
+                        Else
+                            IO.File.Move(tempFileName, temporaryFiles(tempFileName))
+                        End If
                         i += 1
                     Loop
                 Catch
@@ -777,7 +783,8 @@ Namespace Compression
             ' already lies under the base.
             Dim fullPath As String = IO.Path.GetFullPath(IO.Path.Combine(basePath, relativeName))
             ' The trailing separator stops "C:\out" from accepting "C:\outside\x.txt". A name
-            ' resolving to the base folder itself is also rejected.
+            ' resolving to the base folder itself is also rejected, but for an empty name, which a
+            ' folder entry gives with PathType.None: that is the base folder, as a folder.
             Dim prefix As String = basePath
             If Not prefix.EndsWith(IO.Path.DirectorySeparatorChar.ToString()) Then
                 prefix &= IO.Path.DirectorySeparatorChar
@@ -785,6 +792,7 @@ Namespace Compression
             If fullPath.StartsWith(prefix, System.StringComparison.OrdinalIgnoreCase) Then
                 Return fullPath
             End If
+            If relativeName = "" Then Return prefix
             Return Nothing
         End Function
 
