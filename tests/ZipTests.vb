@@ -44,6 +44,16 @@ Public Class ZipTests
         Dim mixed() As String = {MakeFile("log/d.txt", "d"), logs(0)}
         Assert.True(Zip.CompressFiles(mixed, Folder & "/r2.zip", Zip.CompressionLevel.High, Zip.PathType.Relative, False, True))
         Assert.Equal(New String() {"log/d.txt", "logs/a.txt"}, EntryNames(Folder & "/r2.zip"))
+
+        ' Relative names of files in the current folder
+        Dim current As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Folder & "/logs"
+        Try
+            Assert.True(Zip.CompressFiles(New String() {"a.txt", "b"}, "r3.zip", Zip.CompressionLevel.High, Zip.PathType.Relative, False, True))
+        Finally
+            Environment.CurrentDirectory = current
+        End Try
+        Assert.Equal(New String() {"a.txt", "b"}, EntryNames(Folder & "/logs/r3.zip"))
     End Sub
 
     <Fact>

@@ -354,8 +354,8 @@ Namespace Compression
             Dim isDescendant As Boolean = False
             ' Each pass climbs one level, then tests. For "C:\a\b\x.txt" and "C:\a\b\y.txt" the
             ' result is "C:\a\b". A lone file gives its parent. Files with no common root give
-            ' String.Empty.
-            Do Until _
+            ' String.Empty, as do relative names whose climb ends at the current folder ("").
+            Do Until commonRoot = String.Empty OrElse _
                     IO.Path.GetPathRoot(commonRoot) = commonRoot OrElse isDescendant
                 commonRoot = IO.Path.GetDirectoryName(commonRoot)
                 isDescendant = True
