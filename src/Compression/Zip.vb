@@ -247,6 +247,8 @@ Namespace Compression
                 tempArchive = New ZipOutputStream(tempArchiveHandle)
             Catch
                 IO.File.Delete(tempArchiveName)
+                archiveFileHandle.Close()
+                IO.File.Delete(archiveName)
                 Return False
             End Try
             ' CompressionLevel values 0 to 9 are passed straight through as the deflate level.
@@ -576,7 +578,10 @@ Namespace Compression
                     End Try
                     ' A failed CRC check, or a target outside the destination, ends the loop with
                     ' i short of the count. Nothing is then moved.
-                    If verify AndAlso (GetChecksum(tempFileName) <> entry.Crc) Then Exit Do
+                    If verify AndAlso (GetChecksum(tempFileName) <> entry.Crc) Then
+                        IO.File.Delete(tempFileName)
+                        Exit Do
+                    End If
                     ' Timestamps and attributes go on the temp file, so they travel with it on
                     ' Move.
                     IO.File.SetLastWriteTime(tempFileName, entry.DateTime)
