@@ -7,7 +7,7 @@ Public Class SolriTroHelper
     ''' The date is fixed when the object is created in MMddyyyy form, so one instance kept past
     ''' midnight still writes to the earlier day's name unless ArchiveName is set.
     ''' </summary>
-    Private strArchiveName As String = CStr(Today.ToString("MMddyyyy")) & ".zip"
+    Private strArchiveName As String = Today.ToString("MMddyyyy") & ".zip"
     Private strSearchPattern As String = "*.*"
     Private bDeleteOriginalFiles As Boolean = False
 
@@ -80,7 +80,6 @@ Public Class SolriTroHelper
                 ' Deletion runs only once CompressFiles returns True, having written the archive,
                 ' and is skipped when nothing matched.
                 Dim i As Integer
-                i = 0
                 For i = 0 To strFiles.GetUpperBound(0)
                     If File.Exists(strFiles(i)) Then
                         File.Delete(strFiles(i))
