@@ -376,7 +376,7 @@ Namespace Compression
                 Next
             Loop
 
-            ' Return the common root to the caler
+            ' Return the common root to the caller
             If isDescendant Then
                 Return commonRoot
             Else
@@ -672,7 +672,7 @@ Namespace Compression
                     End If
                 Next
 
-                ' Return false to caler
+                ' Return false to the caller
                 Return False
             End If
         End Function
